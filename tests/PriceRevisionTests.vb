@@ -32,4 +32,19 @@ Public Class PriceRevisionTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SecondQualityProductIsMadeOnceAndPriced()
+        Dim strProducts As String = "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>80</MRP><SalesPrice>70</SalesPrice><AlphaBatchId/></Product>" &
+            "<Product><ProductCode>102</ProductCode><MRP>65</MRP><SalesPrice>60</SalesPrice><AlphaBatchId/></Product>"
+        Using objConnection = NewDatabase()
+            Assert.Equal("SUCCESS", Import(objConnection, Revision("PR-SQ-1", strProducts)).Status)
+            Assert.Equal("103|101|80|70", Query(objConnection, "SELECT ProductCode || '|' || MainProductCode || '|' || MRP || '|' || SalesPrice FROM Product WHERE MainProductCode IS NOT NULL"))
+            Assert.Equal("103|80|70;102|65|60", Query(objConnection, "SELECT group_concat(ProductCode || '|' || NewMRP || '|' || Rate, ';') FROM PriceRevisionDetail"))
+
+            Assert.Equal("SUCCESS", Import(objConnection, Revision("PR-SQ-2", "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>75</MRP><SalesPrice>65</SalesPrice><AlphaBatchId/></Product>")).Status)
+            Assert.Equal("1", Query(objConnection, "SELECT COUNT(*) FROM Product WHERE MainProductCode=101"))
+            Assert.Equal("103|75", Query(objConnection, "SELECT ProductCode || '|' || NewMRP FROM PriceRevisionDetail WHERE PriceRevisionCode=2"))
+        End Using
+    End Sub
+
 End Class

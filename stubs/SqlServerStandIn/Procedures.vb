@@ -55,6 +55,32 @@ Public Module Procedures
     End Sub
 
     ''' <summary>
+    ''' For each Item, reuses the second-quality product made earlier for its main product, or
+    ''' makes one: a copy of the main product under the next ProductCode, with the Item's MRP and
+    ''' SalesPrice, and with that code as its EANCode and AlternateProductCodes too, so that the
+    ''' code returned as SecondQualityProductCode finds it whatever UniqueIdentifierOfProduct is.
+    ''' </summary>
+    Public Function ssp_CreateSecondQualityProducts(Command As SqliteCommand, ParamXML As String) As String
+        Dim objResult As XmlDocument = LoadXml("<SecondQualityItems></SecondQualityItems>")
+        For Each objItem As XmlNode In LoadXml(ParamXML).SelectNodes("//SecondQualityItems/Item")
+            Dim strMainProductCode As String = Text(objItem, "MainProductCode")
+            Dim objMainProduct As Object = Run(Command, "SELECT ProductCode FROM Product WHERE " & ProductColumn(Command) & "=@p0", strMainProductCode).ExecuteScalar()
+            If objMainProduct Is Nothing Then Throw New SqliteException("Product not found : " & strMainProductCode, 50000)
+            Dim objCode As Object = Run(Command, "SELECT ProductCode FROM Product WHERE MainProductCode=@p0", objMainProduct).ExecuteScalar()
+            If objCode Is Nothing Then
+                objCode = Run(Command, "SELECT MAX(ProductCode) + 1 FROM Product").ExecuteScalar()
+                Run(Command, "INSERT INTO Product (ProductCode, EANCode, AlternateProductCodes, MRP, SalesPrice, MinimumSalePrice, MainProductCode) " &
+                    "SELECT @p0, @p0, @p0, @p1, @p2, MinimumSalePrice, ProductCode FROM Product WHERE ProductCode=@p3",
+                    objCode, Text(objItem, "MRP"), Text(objItem, "SalesPrice"), objMainProduct).ExecuteNonQuery()
+            End If
+            Dim objResultItem As XmlNode = objResult.DocumentElement.AppendChild(objResult.CreateElement("Item"))
+            objResultItem.AppendChild(objResult.CreateElement("MainProductCode")).InnerText = strMainProductCode
+            objResultItem.AppendChild(objResult.CreateElement("SecondQualityProductCode")).InnerText = objCode.ToString()
+        Next
+        Return objResult.OuterXml
+    End Function
+
+    ''' <summary>
     ''' The Product column that the ERP's product codes name, by option UniqueIdentifierOfProduct:
     ''' 1 AlternateProductCodes, unset or 0 EANCode, anything else ProductCode.
     ''' </summary>

@@ -69,6 +69,8 @@ Public Class StandInCommand : Inherits SqliteCommand
                 Procedures.ssp_Validation4PriceRevision(Me, Argument("ParamXML"))
             Case "ssp_UpdatePendingTransferDetails"
                 Return Procedures.ssp_UpdatePendingTransferDetails(Me, Argument("ParamXML"))
+            Case "ssp_CreateSecondQualityProducts"
+                Return Procedures.ssp_CreateSecondQualityProducts(Me, Argument("ParamXML"))
             Case "ssp_UpdatePriceRevision4Store"
                 Procedures.ssp_UpdatePriceRevision4Store(Me, Argument("ParamXML"), Argument("PriceRevisionCode"), Argument("Mode"), Argument("StoreBrandCode"))
             Case Else
