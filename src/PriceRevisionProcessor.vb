@@ -354,9 +354,9 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     objHashTable = New Hashtable
                     objHashTable.Add("ProductCode", CreateParameter(newConnection, "ProductCode", objPdt.ProductCode))
                     objHashTable.Add("PriceRevisionCode", CreateParameter(newConnection, "PriceRevisionCode", intPriceRevisionCode))
-                    ' Every Product must have an AlphaBatchId element, because its text is
-                    ' read here before the existence checks below run.
-                    objHashTable.Add("AlphaBatchID", CreateParameter(newConnection, "AlphaBatchID", objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText))
+                    ' AlphaBatchID is passed only when the Product has an AlphaBatchId element,
+                    ' which the checks below treat as optional.
+                    If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then objHashTable.Add("AlphaBatchID", CreateParameter(newConnection, "AlphaBatchID", objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText))
 
                     If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
                         If objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
@@ -417,7 +417,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                         objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("MRP").InnerText
                         objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("MRP").InnerText
                     End If
-                    If ((objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objHeaderNode.SelectSingleNode("MRP") IsNot Nothing OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = "")) Then
+                    If ((objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objHeaderNode.SelectSingleNode("MRP") Is Nothing OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = "")) Then
                         If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP Empty and Salesprice has value")
                         objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
                         objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
@@ -511,6 +511,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     objPdt.ModifiedBy = "ERP"
                     objPdt.ModifiedDate = logCurrentTime
                     objPdt.Update()
+                    intNewProdCode = objPdt.ProductCode
                     Web.Help2.Helper2.WriteMasterLog(4, "ERP", CStr(intNewProdCode), 2, "Product Master", newConnection, newTransaction)
                     If objLogger IsNot Nothing Then objLogger.Debug("ssp_UpdatePendingTransferDetails  Begin")
 

@@ -12,7 +12,7 @@ Public Class PriceRevisionTests
                          Query(objConnection, "SELECT group_concat(ProductCode || '|' || MasterCode || '|' || NewMRP || '|' || Rate || '|' || IFNULL(Cost, '') || '|' || IFNULL(MSP, '') || '|' || IFNULL(AlphaBatchID, '') || '|' || IFNULL(BatchDescription, '') || '|' || IFNULL(UOMCode, ''), ';') FROM PriceRevisionDetail"))
             Assert.Equal("101|125|115|105;102|65|60|50", Query(objConnection, "SELECT group_concat(ProductCode || '|' || MRP || '|' || SalesPrice || '|' || MinimumSalePrice, ';') FROM Product"))
             Assert.Equal("101|125|115;102|65|60", Query(objConnection, "SELECT group_concat(ProductCode || '|' || MRP || '|' || SalesPrice, ';') FROM PendingTransferDetail"))
-            Assert.Equal("2", Query(objConnection, "SELECT COUNT(*) FROM MasterLog WHERE MasterName='Product Master'"))
+            Assert.Equal("101,102", Query(objConnection, "SELECT group_concat(MasterCode) FROM MasterLog WHERE MasterName='Product Master'"))
         End Using
     End Sub
 
@@ -20,7 +20,7 @@ Public Class PriceRevisionTests
     Public Sub RevisionForStoresAndBrandLaterLeavesTheMaster()
         Dim strLater As String = Date.Today.AddDays(7).ToString("yyyy-MM-dd")
         Using objConnection = NewDatabase()
-            Dim objResponse = Import(objConnection, Revision("PR-STORES", "<Product><ProductCode>101</ProductCode><MRP>130</MRP><SalesPrice>125</SalesPrice><AlphaBatchId/></Product>",
+            Dim objResponse = Import(objConnection, Revision("PR-STORES", "<Product><ProductCode>101</ProductCode><MRP>130</MRP><SalesPrice>125</SalesPrice></Product>",
                 "<StoreBrandCode>BRAND-A</StoreBrandCode><EffectiveFrom>" & strLater & "</EffectiveFrom>", "<Stores><StoreCode>11</StoreCode></Stores>"))
 
             Assert.Equal("SUCCESS", objResponse.Status)
@@ -34,14 +34,14 @@ Public Class PriceRevisionTests
 
     <Fact>
     Public Sub SecondQualityProductIsMadeOnceAndPriced()
-        Dim strProducts As String = "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>80</MRP><SalesPrice>70</SalesPrice><AlphaBatchId/></Product>" &
-            "<Product><ProductCode>102</ProductCode><MRP>65</MRP><SalesPrice>60</SalesPrice><AlphaBatchId/></Product>"
+        Dim strProducts As String = "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>80</MRP><SalesPrice>70</SalesPrice></Product>" &
+            "<Product><ProductCode>102</ProductCode><MRP>65</MRP><SalesPrice>60</SalesPrice></Product>"
         Using objConnection = NewDatabase()
             Assert.Equal("SUCCESS", Import(objConnection, Revision("PR-SQ-1", strProducts)).Status)
             Assert.Equal("103|101|80|70", Query(objConnection, "SELECT ProductCode || '|' || MainProductCode || '|' || MRP || '|' || SalesPrice FROM Product WHERE MainProductCode IS NOT NULL"))
             Assert.Equal("103|80|70;102|65|60", Query(objConnection, "SELECT group_concat(ProductCode || '|' || NewMRP || '|' || Rate, ';') FROM PriceRevisionDetail"))
 
-            Assert.Equal("SUCCESS", Import(objConnection, Revision("PR-SQ-2", "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>75</MRP><SalesPrice>65</SalesPrice><AlphaBatchId/></Product>")).Status)
+            Assert.Equal("SUCCESS", Import(objConnection, Revision("PR-SQ-2", "<Product><ProductCode>101</ProductCode><QualityType>1</QualityType><MRP>75</MRP><SalesPrice>65</SalesPrice></Product>")).Status)
             Assert.Equal("1", Query(objConnection, "SELECT COUNT(*) FROM Product WHERE MainProductCode=101"))
             Assert.Equal("103|75", Query(objConnection, "SELECT ProductCode || '|' || NewMRP FROM PriceRevisionDetail WHERE PriceRevisionCode=2"))
         End Using
