@@ -1,8 +1,5 @@
 ' Does the SELVABEX host's part for one price revision: opens the database on the SQL Server
 ' stand-in, runs the import in a transaction, and commits only on SUCCESS.
-Imports Fennoren.SELVABEX.Master
-Imports Fennoren.SELVABEXLibrary
-Imports SqlServerStandIn
 
 Module Program
 

@@ -1,8 +1,3 @@
-Imports Fennoren.SELVABEX.Master
-Imports Fennoren.SELVABEX.Masters
-Imports Fennoren.SELVABEXLibrary
-Imports SqlServerStandIn
-
 ''' <summary>
 ''' Does the host's part for the tests: a new database of src/Schema.sql and example/Sample.sql
 ''' on the SQL Server stand-in, and one import in a transaction kept only on SUCCESS.

@@ -1,5 +1,3 @@
-Imports Fennoren.SELVABEX.Master
-
 Public Class RuleTests
 
     ''' <summary>
