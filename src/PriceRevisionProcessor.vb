@@ -228,8 +228,9 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     .Connection = newConnection
                     .CommandType = CommandType.Text
                     ' Takes the next code as the highest existing code plus one. For example,
-                    ' 41 gives 42, and an empty table gives 1. The read uses NOLOCK.
-                    .CommandText = "SELECT ISNULL(Max(PriceRevisionCode),0) As PriceRevisionCode FROM PriceRevisionHeader(NOLOCK)"
+                    ' 41 gives 42, and an empty table gives 1. The read holds an update lock to
+                    ' the end of the transaction, so a concurrent import waits for this code.
+                    .CommandText = "SELECT ISNULL(Max(PriceRevisionCode),0) As PriceRevisionCode FROM PriceRevisionHeader WITH (UPDLOCK, HOLDLOCK)"
                     intPriceRevisionCode = .ExecuteScalar()
                 End With
                 intPriceRevisionCode = intPriceRevisionCode + 1
