@@ -418,7 +418,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                         objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("MRP").InnerText
                         objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("MRP").InnerText
                     End If
-                    If ((objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objHeaderNode.SelectSingleNode("MRP") Is Nothing OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = "")) Then
+                    If ((objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objHeaderNode.SelectSingleNode("MRP") Is Nothing OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = "" OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = objHeaderNode.SelectSingleNode("SalesPrice").InnerText)) Then
                         If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP Empty and Salesprice has value")
                         objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
                         objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("SalesPrice").InnerText

@@ -10,6 +10,7 @@ Public Class RuleTests
     <InlineData("INSERT OR REPLACE INTO Options VALUES ('MRPAndSalesPrice', 0, '1')", "<ProductCode>101</ProductCode><MRP>130</MRP><SalesPrice>125</SalesPrice>", "MRP and SalesPrice Should be Same.")>
     <InlineData("INSERT OR REPLACE INTO Options VALUES ('MRPAndSalesPrice', 0, '1')", "<ProductCode>101</ProductCode><MRP>130</MRP><SalesPrice></SalesPrice>", "101:130|130")>
     <InlineData("INSERT OR REPLACE INTO Options VALUES ('MRPAndSalesPrice', 0, '1')", "<ProductCode>101</ProductCode><SalesPrice>125</SalesPrice>", "101:125|125")>
+    <InlineData("INSERT OR REPLACE INTO Options VALUES ('MRPAndSalesPrice', 0, '1')", "<ProductCode>101</ProductCode><MRP>125</MRP><SalesPrice>125</SalesPrice>", "101:125|125")>
     <InlineData("INSERT OR REPLACE INTO Options VALUES ('Validation4SalePriceNA', 0, '2')", "<ProductCode>101</ProductCode><MRP>130</MRP>", "SalesPrice Should be mandatory!")>
     Public Sub OptionRules(Options As String, Product As String, Expected As String)
         Using objConnection = NewDatabase(Options)
