@@ -20,7 +20,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
         Dim objDoc As XmlDocument
         Dim objResponse As ProcesserResponse = Nothing
         Dim objHeaderNodes As XmlNodeList
-        Dim objHeaderNode As XmlNode
+        Dim objItmNode As XmlNode
         Dim objHashTable As Hashtable
         Dim objLogger As Logger.GenericLogger = Nothing
         Dim objCommand As System.Data.Common.DbCommand
@@ -306,12 +306,12 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                 If objLogger IsNot Nothing Then objLogger.Debug("ssp_UpdatePendingTransferDetails End")
             End If
             If objLogger IsNot Nothing Then objLogger.Debug("INSERT PriceRevisionDetail Begin")
-            For Each objHeaderNode In objItmNodes
+            For Each objItmNode In objItmNodes
                 Dim strProLookup As String = ""
-                strProLookup = objHeaderNode.SelectSingleNode("ProductCode").InnerText
+                strProLookup = objItmNode.SelectSingleNode("ProductCode").InnerText
                 If objSecQltyResXML IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("QualityType") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("QualityType").InnerText = "1" Then
+                    If objItmNode.SelectSingleNode("QualityType") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("QualityType").InnerText = "1" Then
                             ' Second-quality products are priced against the code that
                             ' ssp_CreateSecondQualityProducts returned for them. If no Item
                             ' matches the main product code, this lookup throws and the whole
@@ -357,10 +357,10 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     objHashTable.Add("PriceRevisionCode", CreateParameter(newConnection, "PriceRevisionCode", intPriceRevisionCode))
                     ' AlphaBatchID is passed only when the Product has an AlphaBatchId element,
                     ' which the checks below treat as optional.
-                    If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then objHashTable.Add("AlphaBatchID", CreateParameter(newConnection, "AlphaBatchID", objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText))
+                    If objItmNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then objHashTable.Add("AlphaBatchID", CreateParameter(newConnection, "AlphaBatchID", objItmNode.SelectSingleNode("AlphaBatchId").InnerText))
 
-                    If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
+                    If objItmNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
                             ' The revision code was allocated just now, so a match means the
                             ' same product (and batch) appeared earlier in this document. That
                             ' row is updated instead of a second one being added.
@@ -384,14 +384,14 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     objPriceRevisionDetail.CreatedDate = logCurrentTime
                     ' MasterType is chosen only when the detail row is first created. A reused
                     ' row keeps its earlier type.
-                    If objHeaderNode.SelectSingleNode("BarCode") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("BarCode").InnerText <> "" Then
+                    If objItmNode.SelectSingleNode("BarCode") IsNot Nothing AndAlso objItmNode.SelectSingleNode("BarCode").InnerText <> "" Then
                         objPriceRevisionDetail.MasterType = PriceRevisionDetail.MasterTypeOpt.BarCode
                     Else
                         objPriceRevisionDetail.MasterType = PriceRevisionDetail.MasterTypeOpt.ProductCode
                     End If
-                    If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
-                            objPriceRevisionDetail.AlphaBatchID = objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText
+                    If objItmNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
+                            objPriceRevisionDetail.AlphaBatchID = objItmNode.SelectSingleNode("AlphaBatchId").InnerText
                         End If
                     End If
                 End Try
@@ -402,26 +402,26 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                 ' supplied becomes both NewMRP and Rate.
                 If strMRPAndSalesPrice = 1 Then
                     If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP and SalesPrice same")
-                    If objHeaderNode.SelectSingleNode("MRP") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("MRP").InnerText <> "" Then
-                            If objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing Then
-                                If objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "" Then
-                                    If objHeaderNode.SelectSingleNode("MRP").InnerText <> objHeaderNode.SelectSingleNode("SalesPrice").InnerText Then
+                    If objItmNode.SelectSingleNode("MRP") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("MRP").InnerText <> "" Then
+                            If objItmNode.SelectSingleNode("SalesPrice") IsNot Nothing Then
+                                If objItmNode.SelectSingleNode("SalesPrice").InnerText <> "" Then
+                                    If objItmNode.SelectSingleNode("MRP").InnerText <> objItmNode.SelectSingleNode("SalesPrice").InnerText Then
                                         Throw New ApplicationException("MRP and SalesPrice Should be Same.")
                                     End If
                                 End If
                             End If
                         End If
                     End If
-                    If ((objHeaderNode.SelectSingleNode("MRP") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("MRP").InnerText <> "") And (objHeaderNode.SelectSingleNode("SalesPrice") Is Nothing OrElse objHeaderNode.SelectSingleNode("SalesPrice").InnerText = "")) Then
+                    If ((objItmNode.SelectSingleNode("MRP") IsNot Nothing AndAlso objItmNode.SelectSingleNode("MRP").InnerText <> "") And (objItmNode.SelectSingleNode("SalesPrice") Is Nothing OrElse objItmNode.SelectSingleNode("SalesPrice").InnerText = "")) Then
                         If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP has value and Salesprice Empty ")
-                        objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("MRP").InnerText
-                        objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("MRP").InnerText
+                        objPriceRevisionDetail.NewMRP = objItmNode.SelectSingleNode("MRP").InnerText
+                        objPriceRevisionDetail.Rate = objItmNode.SelectSingleNode("MRP").InnerText
                     End If
-                    If ((objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objHeaderNode.SelectSingleNode("MRP") Is Nothing OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = "" OrElse objHeaderNode.SelectSingleNode("MRP").InnerText = objHeaderNode.SelectSingleNode("SalesPrice").InnerText)) Then
+                    If ((objItmNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objItmNode.SelectSingleNode("SalesPrice").InnerText <> "") And (objItmNode.SelectSingleNode("MRP") Is Nothing OrElse objItmNode.SelectSingleNode("MRP").InnerText = "" OrElse objItmNode.SelectSingleNode("MRP").InnerText = objItmNode.SelectSingleNode("SalesPrice").InnerText)) Then
                         If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP Empty and Salesprice has value")
-                        objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
-                        objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
+                        objPriceRevisionDetail.NewMRP = objItmNode.SelectSingleNode("SalesPrice").InnerText
+                        objPriceRevisionDetail.Rate = objItmNode.SelectSingleNode("SalesPrice").InnerText
                     End If
                 Else
                     If objLogger IsNot Nothing Then objLogger.Debug("Checking MRP and SalesPrice not same condition")
@@ -429,13 +429,13 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     ' Without option 1, an empty or "0" MRP or SalesPrice leaves that price
                     ' unset. A missing SalesPrice is an error only when Validation4SalePriceNA
                     ' is 2.
-                    If objHeaderNode.SelectSingleNode("MRP") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("MRP").InnerText <> "" AndAlso objHeaderNode.SelectSingleNode("MRP").InnerText <> "0" Then
-                            objPriceRevisionDetail.NewMRP = objHeaderNode.SelectSingleNode("MRP").InnerText
+                    If objItmNode.SelectSingleNode("MRP") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("MRP").InnerText <> "" AndAlso objItmNode.SelectSingleNode("MRP").InnerText <> "0" Then
+                            objPriceRevisionDetail.NewMRP = objItmNode.SelectSingleNode("MRP").InnerText
                         End If
                     End If
-                    If objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "" AndAlso objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "0" Then
-                        objPriceRevisionDetail.Rate = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
+                    If objItmNode.SelectSingleNode("SalesPrice") IsNot Nothing AndAlso objItmNode.SelectSingleNode("SalesPrice").InnerText <> "" AndAlso objItmNode.SelectSingleNode("SalesPrice").InnerText <> "0" Then
+                        objPriceRevisionDetail.Rate = objItmNode.SelectSingleNode("SalesPrice").InnerText
                     Else
                         If objLogger IsNot Nothing Then objLogger.Debug("Checking option Validation4SalePriceNA : " & strValidation4SalePriceNA)
                         If strValidation4SalePriceNA = 2 Then
@@ -444,42 +444,42 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                     End If
                 End If
                 ' An ItemCost of "0" is treated like an empty one and leaves Cost unset.
-                If objHeaderNode.SelectSingleNode("ItemCost") IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("ItemCost").InnerText <> "" AndAlso objHeaderNode.SelectSingleNode("ItemCost").InnerText <> "0" Then
-                        objPriceRevisionDetail.Cost = objHeaderNode.SelectSingleNode("ItemCost").InnerText
+                If objItmNode.SelectSingleNode("ItemCost") IsNot Nothing Then
+                    If objItmNode.SelectSingleNode("ItemCost").InnerText <> "" AndAlso objItmNode.SelectSingleNode("ItemCost").InnerText <> "0" Then
+                        objPriceRevisionDetail.Cost = objItmNode.SelectSingleNode("ItemCost").InnerText
                     End If
                 End If
                 ' Unlike MRP and SalesPrice, an MSP of "0" is stored.
-                If objHeaderNode.SelectSingleNode("MSP") IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("MSP").InnerXml <> "" Then
-                        objPriceRevisionDetail.MSP = objHeaderNode.SelectSingleNode("MSP").InnerText
+                If objItmNode.SelectSingleNode("MSP") IsNot Nothing Then
+                    If objItmNode.SelectSingleNode("MSP").InnerXml <> "" Then
+                        objPriceRevisionDetail.MSP = objItmNode.SelectSingleNode("MSP").InnerText
                     End If
                 End If
-                If objHeaderNode.SelectSingleNode("FromMRP") IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("FromMRP").InnerXml <> "" Then
-                        objPriceRevisionDetail.BatchMRP = objHeaderNode.SelectSingleNode("FromMRP").InnerText
+                If objItmNode.SelectSingleNode("FromMRP") IsNot Nothing Then
+                    If objItmNode.SelectSingleNode("FromMRP").InnerXml <> "" Then
+                        objPriceRevisionDetail.BatchMRP = objItmNode.SelectSingleNode("FromMRP").InnerText
                     End If
                 End If
-                If objHeaderNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
-                        objPriceRevisionDetail.AlphaBatchID = objHeaderNode.SelectSingleNode("AlphaBatchId").InnerText
+                If objItmNode.SelectSingleNode("AlphaBatchId") IsNot Nothing Then
+                    If objItmNode.SelectSingleNode("AlphaBatchId").InnerText <> "" Then
+                        objPriceRevisionDetail.AlphaBatchID = objItmNode.SelectSingleNode("AlphaBatchId").InnerText
                     End If
                 End If
 
                 ' LotNumber is copied even when it is empty.
-                If objHeaderNode.SelectSingleNode("LotNumber") IsNot Nothing Then
-                    objPriceRevisionDetail.BatchDescription = objHeaderNode.SelectSingleNode("LotNumber").InnerText
+                If objItmNode.SelectSingleNode("LotNumber") IsNot Nothing Then
+                    objPriceRevisionDetail.BatchDescription = objItmNode.SelectSingleNode("LotNumber").InnerText
                 End If
                 ' The UOM alternate code must exist in the UOM table, otherwise the import
                 ' fails with a message naming the code.
-                If objHeaderNode.SelectSingleNode("UOMCode") IsNot Nothing Then
-                    If objHeaderNode.SelectSingleNode("UOMCode").InnerXml <> "" Then
+                If objItmNode.SelectSingleNode("UOMCode") IsNot Nothing Then
+                    If objItmNode.SelectSingleNode("UOMCode").InnerXml <> "" Then
                         Try
                             objHashTable = New Hashtable
-                            objHashTable.Add("AlternateCode", CreateParameter(newConnection, "AlternateCode", objHeaderNode.SelectSingleNode("UOMCode").InnerText))
+                            objHashTable.Add("AlternateCode", CreateParameter(newConnection, "AlternateCode", objItmNode.SelectSingleNode("UOMCode").InnerText))
                             objUOM = New UOM("AlternateCode=@AlternateCode", newConnection, newTransaction, True, DBRowLockType.WithUpdateLock, objHashTable)
                         Catch exFind As UOMNotFoundException
-                            Throw New ApplicationException("Record not found in UOM table for the AlternateCode : " & objHeaderNode.SelectSingleNode("UOMCode").InnerText)
+                            Throw New ApplicationException("Record not found in UOM table for the AlternateCode : " & objItmNode.SelectSingleNode("UOMCode").InnerText)
                         End Try
                         objPriceRevisionDetail.UOMCode = objUOM.UOMCode
                     End If
@@ -487,26 +487,26 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
 
                 ' Runs whenever a BarCode element exists, even an empty one, and replaces the
                 ' product code set as MasterCode when the row was created.
-                If objHeaderNode.SelectSingleNode("BarCode") IsNot Nothing Then
-                    objPriceRevisionDetail.MasterCode = objHeaderNode.SelectSingleNode("BarCode ").InnerText
+                If objItmNode.SelectSingleNode("BarCode") IsNot Nothing Then
+                    objPriceRevisionDetail.MasterCode = objItmNode.SelectSingleNode("BarCode ").InnerText
                 End If
                 ' Product master prices change only for revisions effective today that apply
                 ' to all stores. Here MRP and SalesPrice are copied as raw text, so "0" is
                 ' written too.
                 If blnNewPRH AndAlso intCount = 0 Then
-                    If objHeaderNode.SelectSingleNode("MRP") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("MRP").InnerText <> "" Then
-                            objPdt.MRP = objHeaderNode.SelectSingleNode("MRP").InnerText
+                    If objItmNode.SelectSingleNode("MRP") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("MRP").InnerText <> "" Then
+                            objPdt.MRP = objItmNode.SelectSingleNode("MRP").InnerText
                         End If
                     End If
-                    If objHeaderNode.SelectSingleNode("SalesPrice") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("SalesPrice").InnerText <> "" Then
-                            objPdt.SalesPrice = objHeaderNode.SelectSingleNode("SalesPrice").InnerText
+                    If objItmNode.SelectSingleNode("SalesPrice") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("SalesPrice").InnerText <> "" Then
+                            objPdt.SalesPrice = objItmNode.SelectSingleNode("SalesPrice").InnerText
                         End If
                     End If
-                    If objHeaderNode.SelectSingleNode("MSP") IsNot Nothing Then
-                        If objHeaderNode.SelectSingleNode("MSP").InnerXml <> "" Then
-                            objPdt.MinimumSalePrice = objHeaderNode.SelectSingleNode("MSP").InnerText
+                    If objItmNode.SelectSingleNode("MSP") IsNot Nothing Then
+                        If objItmNode.SelectSingleNode("MSP").InnerXml <> "" Then
+                            objPdt.MinimumSalePrice = objItmNode.SelectSingleNode("MSP").InnerText
                         End If
                     End If
                     objPdt.ModifiedBy = "ERP"
