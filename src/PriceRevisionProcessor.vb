@@ -23,7 +23,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
         Dim objItmNode As XmlNode
         Dim objHashTable As Hashtable
         Dim objLogger As Logger.GenericLogger = Nothing
-        Dim objCommand As System.Data.Common.DbCommand
+        Dim objCommand As DbCommand
         Dim objNode As XmlNode
         Dim objItmNodes As XmlNodeList
         Dim objPriceRevisionHeader As PriceRevisionHeader
@@ -71,8 +71,6 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
 
             If objLogger IsNot Nothing Then objLogger.Debug("Getting Options")
             Try
-                objResult = Nothing
-
                 If objLogger IsNot Nothing Then objLogger.Debug("Checking for UniqueIdentifierOfProduct")
                 ' Options are read inside the caller's transaction. An empty value is treated
                 ' as not set and leaves the variable Nothing.
@@ -307,8 +305,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
             End If
             If objLogger IsNot Nothing Then objLogger.Debug("INSERT PriceRevisionDetail Begin")
             For Each objItmNode In objItmNodes
-                Dim strProLookup As String = ""
-                strProLookup = objItmNode.SelectSingleNode("ProductCode").InnerText
+                Dim strProLookup As String = objItmNode.SelectSingleNode("ProductCode").InnerText
                 If objSecQltyResXML IsNot Nothing Then
                     If objItmNode.SelectSingleNode("QualityType") IsNot Nothing Then
                         If objItmNode.SelectSingleNode("QualityType").InnerText = "1" Then
@@ -488,7 +485,7 @@ Public Class PriceRevisionProcessor : Implements IMasterProcesser
                 ' Runs whenever a BarCode element exists, even an empty one, and replaces the
                 ' product code set as MasterCode when the row was created.
                 If objItmNode.SelectSingleNode("BarCode") IsNot Nothing Then
-                    objPriceRevisionDetail.MasterCode = objItmNode.SelectSingleNode("BarCode ").InnerText
+                    objPriceRevisionDetail.MasterCode = objItmNode.SelectSingleNode("BarCode").InnerText
                 End If
                 ' Product master prices change only for revisions effective today that apply
                 ' to all stores. Here MRP and SalesPrice are copied as raw text, so "0" is
